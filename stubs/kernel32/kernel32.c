@@ -49,16 +49,18 @@ static char *read_all(const char *file)
 /* Which line is this: 1 for "[section]", 2 for "key=...", else 0. */
 static int line_kind(const char *line, const char *name)
 {
-    char copy[4096], *s, *e;
+    char copy[4096], want[1024], *s, *e;
     snprintf(copy, sizeof copy, "%s", line);
+    snprintf(want, sizeof want, "%s", name ? name : "");
+    name = trim(want);
     s = trim(copy);
     if (*s == '[' && (e = strchr(s, ']')) != NULL) {
         *e = 0;
-        return name && strcasecmp(trim(s + 1), name) == 0 ? 1 : -1;
+        return strcasecmp(trim(s + 1), name) == 0 ? 1 : -1;
     }
     if ((e = strchr(s, '=')) == NULL) return 0;
     *e = 0;
-    return name && strcasecmp(trim(s), name) == 0 ? 2 : 0;
+    return strcasecmp(trim(s), name) == 0 ? 2 : 0;
 }
 
 int GetPrivateProfileStringA(const char *section, const char *key, const char *def,
