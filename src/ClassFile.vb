@@ -356,7 +356,7 @@ Friend Class ClassFile
                 Else
                     bufferSize(i) = mDev.SizeNor(i)
                 End If
-                fbn = mOpt.BufferPath & "\" & "Buffer" & i.ToString & ".buf"
+                fbn = mOpt.BufferPath & "\" & "buffer" & i.ToString & ".buf"
                 fwbuffer = New FileStream(fbn, FileMode.OpenOrCreate, FileAccess.Write)
                 Try
                     ' Cut to zero, then extended, so the file is exactly the area size. No fill
@@ -1433,19 +1433,19 @@ Friend Class ClassFile
             Dim ee As Integer = 0
             Dim sizeSave As Long = 0
             Dim sizeBuffer As Integer = CInt(mDev.SizeNor(ee))
-            Dim bufferPath As String = mOpt.BufferPath & "\" & "Buffer0.buf"
-            ' Converts into Buffer0.buf on top of the FFh fill that OpenFile wrote.
+            Dim bufferPath As String = mOpt.BufferPath & "\" & "buffer0.buf"
+            ' Converts into buffer0.buf on top of the FFh fill that OpenFile wrote.
             ok = OpenHexToBin(mOpt.FileName(0), bufferPath, sizeSave)
             If Not ok Then
                 ReportError(Lang("打开错误", "Open Error"), Lang("打开文件导入数据到缓冲区操作失败", "Load file error") & "(ESF011)!")
                 Return False
             End If
-            bufferPath = mOpt.BufferPath & "\" & "Buffer1.buf"
+            bufferPath = mOpt.BufferPath & "\" & "buffer1.buf"
             If System.IO.File.Exists(bufferPath) Then
                 System.IO.File.Delete(bufferPath)
                 System.Threading.Thread.Sleep(100)
             End If
-            ' Buffer1.buf receives a byte-for-byte copy of the source HEX file, not converted
+            ' buffer1.buf receives a byte-for-byte copy of the source HEX file, not converted
             ' data. Its existence afterwards is the only success test.
             System.IO.File.Copy(mOpt.FileName(0), bufferPath, True)
             System.Threading.Thread.Sleep(100)
@@ -1956,9 +1956,8 @@ Friend Class ClassFile
 
     '--- 新建当前缓冲区 -------------------------------------------
     Private Sub CreateNewPar(ByVal area As Integer)
-        ' Writes a header-only .par with the tag NewPar and sum 0. The name uses "Buffer" while
-        ' readers use "buffer"; on Windows file systems both name the same file.
-        Dim fn As String = mOpt.BufferPath & "\" & "Buffer" & area.ToString & ".par"
+        ' Writes a header-only .par with the tag NewPar and sum 0, under the name its readers use.
+        Dim fn As String = mOpt.BufferPath & "\" & "buffer" & area.ToString & ".par"
         If System.IO.File.Exists(fn) Then System.IO.File.Delete(fn)
         Dim parstr(0) As String
         parstr(0) = mDev.Manu & "," & mDev.Device & ",NewPar,0,0"
@@ -2138,18 +2137,18 @@ Friend Class ClassFile
             Dim ee As Integer = 0
             Dim sizeSave As Integer = 0
             Dim sizeBuffer As Integer = CInt(mDev.SizeNor(ee))
-            Dim bufferPath As String = mOpt.BufferPath & "\" & "Buffer0.buf"
+            Dim bufferPath As String = mOpt.BufferPath & "\" & "buffer0.buf"
             ok = OpenS19ToBin(mOpt.FileName(0), bufferPath, sizeSave)
             If Not ok Then
                 ReportError(Lang("打开错误", "Open Error"), Lang("打开文件导入数据到缓冲区操作失败", "Load file error") & "(ESF001)!")
                 Return False
             End If
-            bufferPath = mOpt.BufferPath & "\" & "Buffer1.buf"
+            bufferPath = mOpt.BufferPath & "\" & "buffer1.buf"
             If System.IO.File.Exists(bufferPath) Then
                 System.IO.File.Delete(bufferPath)
                 System.Threading.Thread.Sleep(100)
             End If
-            ' Buffer1.buf receives a byte-for-byte copy of the source S19 file, not converted
+            ' buffer1.buf receives a byte-for-byte copy of the source S19 file, not converted
             ' data. Its existence afterwards is the only success test.
             System.IO.File.Copy(mOpt.FileName(0), bufferPath, True)
             System.Threading.Thread.Sleep(100)
@@ -2317,7 +2316,7 @@ Friend Class ClassFile
                 End If
             Next
             BinSize = bufferArr.Length
-            ' WriteAllBytes replaces the whole buffer file. Buffer0.buf becomes exactly 262,144
+            ' WriteAllBytes replaces the whole buffer file. buffer0.buf becomes exactly 262,144
             ' bytes whatever the area size, so OpenFile's FFh fill does not survive here.
             System.IO.File.WriteAllBytes(fn_bin, bufferArr)
             ReportAlarm(Lang("已加载S19到缓冲区 ", "Load S19 to buffer ") & conut & "-Bytes", ModuleDLL.gColor.RedBg)
