@@ -445,7 +445,7 @@ Module ModuleOption
         ReDim masterName(0)
         subSize = 0
         For Each pathFileName As String In My.Computer.FileSystem.GetFiles(p, FileIO.SearchOption.SearchAllSubDirectories)
-            spath = Split(pathFileName, "\")
+            spath = pathFileName.Split("\"c, "/"c)
             If UCase(Path.GetFileName(pathFileName)) = "BUFFER0.PAR" Then
                 Dim txt As String() = File.ReadAllLines(pathFileName)
                 Dim s() As String
@@ -574,7 +574,7 @@ Module ModuleOption
             longHigh24Bit = (longRegister And &HFFFFFF00) / &H100S And &HFFFFFFL
             longRegister = longHigh24Bit Xor crcTable(shortBuf)
         Next
-        CalcCrc32 = longRegister Xor &HFFFFFFFF
+        CalcCrc32 = (longRegister Xor &HFFFFFFFF) And &HFFFFFFFFL
     End Function
 
     ''' <summary>
