@@ -2,8 +2,7 @@
 ''' Each job run through ClassApp as the host runs it, on a 4 KiB USER area (two areas where said).
 ''' </summary>
 Public Class AppTests
-    Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "app" & Guid.NewGuid().ToString("N"))
+    Inherits TempDirTest
     Private ReadOnly app As New ClassApp
     Private ReadOnly reports As New List(Of String)
     Private dev As gDeviceStructure
@@ -24,10 +23,6 @@ Public Class AppTests
         Next
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
-
     Private Function Buf(ByVal area As Integer) As Byte()
         Return File.ReadAllBytes(Path.Combine(dir, "Buf", "buffer" & area & ".buf"))
     End Function
@@ -43,6 +38,10 @@ Public Class AppTests
 
     Private Shared Function Bytes(ByVal n As Integer, Optional ByVal start As Integer = 0) As Byte()
         Return Enumerable.Range(start, n).Select(Function(i) CByte(i Mod 256)).ToArray()
+    End Function
+
+    Private Shared Function Md5(ByVal b() As Byte) As String
+        Return String.Concat(Security.Cryptography.MD5.Create().ComputeHash(b).Select(Function(x) x.ToString("X2")))
     End Function
 
     Private Shared Function Sum(ByVal b() As Byte) As String
@@ -140,10 +139,9 @@ Public Class AppTests
         app.DataNote = "lot 7"
         Assert.True(Run("SaveFile"))
         Assert.Equal(Bytes(&H1000, 5), File.ReadAllBytes(out))
-        Dim md5 As String = String.Concat(Security.Cryptography.MD5.Create().ComputeHash(Bytes(&H1000, 5)).Select(Function(b) b.ToString("X2")))
         Dim note As String = File.ReadAllText(Path.Combine(dir, "out.txt"))
         Assert.StartsWith("lot 7", note)
-        Assert.Contains("MD5: " & md5, note)
+        Assert.Contains("MD5: " & Md5(Bytes(&H1000, 5)), note)
     End Sub
 
     <Fact>
@@ -176,8 +174,7 @@ Public Class AppTests
         Assert.True(Run("CalcChecksum32"))
         Assert.Contains(reports, Function(r) r.Contains("File Checksum: " & Sum(Bytes(&H1000, 2))))
         Assert.True(Run("CalcFileMd5"))
-        Dim md5 As String = String.Concat(Security.Cryptography.MD5.Create().ComputeHash(Bytes(&H1000, 2)).Select(Function(b) b.ToString("X2")))
-        Assert.Contains(reports, Function(r) r.Contains("File MD5: " & md5))
+        Assert.Contains(reports, Function(r) r.Contains("File MD5: " & Md5(Bytes(&H1000, 2))))
     End Sub
 
     <Fact>

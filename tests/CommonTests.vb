@@ -1,14 +1,5 @@
 Public Class CommonTests
-    Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "com" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
+    Inherits TempDirTest
 
     <Fact>
     Public Sub IniWritesReadsAndUpdatesKeysInSections()

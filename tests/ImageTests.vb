@@ -1,14 +1,5 @@
 Public Class ImageTests
-    Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "img" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
+    Inherits TempDirTest
 
     ' Writes a 512-byte-record image: record 0 the version and project, then text records.
     Private Function MakeImage(ByVal texts As Dictionary(Of Integer, String)) As String

@@ -2,17 +2,11 @@
 ''' The App's helper modules and message dialog, as the App calls them.
 ''' </summary>
 Public Class ModuleTests
-    Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "mod" & Guid.NewGuid().ToString("N"))
+    Inherits TempDirTest
 
     Public Sub New()
-        Directory.CreateDirectory(dir)
         gcBasePath = dir
         gLanguage = "English"
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
     End Sub
 
     Private Function Write(ByVal name As String, ByVal text As String) As String
