@@ -50,6 +50,11 @@ Public Class ClassApp
             mFile.Cancel = value
         End Set
     End Property
+    Public WriteOnly Property Opt() As gOptionStructure
+        Set(ByVal value As gOptionStructure)
+            mFile.Opt = value
+        End Set
+    End Property
 
     ''' <summary>
     ''' 0 when the App may run with this device.

@@ -194,8 +194,27 @@ Public Class AppTests
     End Sub
 
     <Fact>
+    Public Sub AboutComesInTheLanguageOfTheOptionsHandedIn()
+        opt.Language = "Chinese"
+        app.Opt = opt
+        Dim about() As String = app.GetAppAbout()
+        Assert.Equal(gcAppName & " (V3.5.07.30.a)" & vbCrLf & "算法版本更新信息: " & vbCrLf, about(0))
+        Assert.Contains("软件版权和责任声明", about(2))
+        opt.Language = "English"
+        app.Opt = opt
+        about = app.GetAppAbout()
+        Assert.Equal(gcAppName & " (V3.5.07.30.a)" & vbCrLf & "Revision History: " & vbCrLf, about(0))
+        Assert.Equal("", about(1))
+        Assert.Contains("Software copyright and liability statement", about(2))
+        Directory.CreateDirectory(Path.Combine(dir, "App"))
+        File.WriteAllText(Path.Combine(dir, "App", gcAppName & ".rev.eng"), "[AppInfo]" & vbLf & "1" & vbLf & "2" & vbLf & "3" & vbLf & "4" & vbLf & "V1 first" & vbLf & "V2 second")
+        Assert.Equal("V1 first" & vbCrLf & "V2 second" & vbCrLf, app.GetAppAbout()(1))
+    End Sub
+
+    <Fact>
     Public Sub TheGateRefusesAnUnlicensedAppAndAnUnsupportedDevice()
         Dim note As String = ""
+        app.Opt = opt
         Assert.Equal(0, app.CheckApp(dev, opt, note))
         Dim own As String = gcAppName
         Try

@@ -138,16 +138,10 @@ Public Class ModuleTests
     End Sub
 
     <Fact>
-    Public Sub AppFlowAndAbout()
+    Public Sub AppFlow()
         Dim ini As New ModuleFile.AppIniStructure With {.CheckId = True, .CheckBadBlock = True, .Blank = True, .Program = True, .Verify = True}
         Assert.Equal("Check Device+Blank-check+Program+Verify", GetAppFlow(ini))
         Assert.Equal("", GetAppFlow(New ModuleFile.AppIniStructure))
-        Dim about() As String = GetAppAboutSub()
-        Assert.Equal(gcAppName & " (V3.5.07.30.a)" & vbCrLf & "Revision History: " & vbCrLf, about(0))
-        Assert.Equal("", about(1))
-        Assert.Contains("Software copyright and liability statement", about(2))
-        Write("App/" & gcAppName & ".rev.eng", "[AppInfo]" & vbLf & "1" & vbLf & "2" & vbLf & "3" & vbLf & "4" & vbLf & "V1 first" & vbLf & "V2 second")
-        Assert.Equal("V1 first" & vbCrLf & "V2 second" & vbCrLf, GetAppAboutSub()(1))
     End Sub
 
     <Fact>

@@ -30,6 +30,26 @@ Module Host
             End If
         Next
 
+        '--- 器件
+        Dim dev As New gDeviceStructure
+        dev.Manu = If(sw.ContainsKey("manu"), sw("manu"), "GENERIC")
+        dev.Device = If(sw.ContainsKey("device"), sw("device"), "NOR 1M")
+        dev.SizeNor = If(sw.ContainsKey("size"), sw("size").Split(","c).Select(Function(h) CLng("&H" & h)).ToArray(), {&H100000L})
+        '--- 操作参数，五个区域 USER..PART
+        Dim op As New gOptionStructure
+        op.AppName = GetType(UP2013FILE.ClassApp).Assembly.GetName().Name
+        op.Language = If(sw.ContainsKey("lang"), sw("lang"), "English")
+        op.BufferPath = gcBasePath & "\Buf"
+        Directory.CreateDirectory(op.BufferPath)
+        op.ChecksumAlgo = If(sw.ContainsKey("algo"), sw("algo"), "Checksum32")
+        ReDim op.FileName(4), op.SelectArea(4), op.SelectAreaSize(4), op.ChecksumValue(4)
+        For i As Integer = 0 To 4
+            op.FileName(i) = If(i < files.Length, files(i), "")
+            op.SelectArea(i) = op.FileName(i) <> ""
+        Next
+        op.NoneBuffer = sw.ContainsKey("noneBuffer")
+        App.Opt = op
+
         Select Case oper
             Case "About"
                 For Each s As String In App.GetAppAbout()
@@ -49,25 +69,6 @@ Module Host
                 Next
                 Return 0
         End Select
-
-        '--- 器件
-        Dim dev As New gDeviceStructure
-        dev.Manu = If(sw.ContainsKey("manu"), sw("manu"), "GENERIC")
-        dev.Device = If(sw.ContainsKey("device"), sw("device"), "NOR 1M")
-        dev.SizeNor = If(sw.ContainsKey("size"), sw("size").Split(","c).Select(Function(h) CLng("&H" & h)).ToArray(), {&H100000L})
-        '--- 操作参数，五个区域 USER..PART
-        Dim op As New gOptionStructure
-        op.AppName = GetType(UP2013FILE.ClassApp).Assembly.GetName().Name
-        op.Language = If(sw.ContainsKey("lang"), sw("lang"), "English")
-        op.BufferPath = gcBasePath & "\Buf"
-        Directory.CreateDirectory(op.BufferPath)
-        op.ChecksumAlgo = If(sw.ContainsKey("algo"), sw("algo"), "Checksum32")
-        ReDim op.FileName(4), op.SelectArea(4), op.SelectAreaSize(4), op.ChecksumValue(4)
-        For i As Integer = 0 To 4
-            op.FileName(i) = If(i < files.Length, files(i), "")
-            op.SelectArea(i) = op.FileName(i) <> ""
-        Next
-        op.NoneBuffer = sw.ContainsKey("noneBuffer")
 
         Dim checkNote As String = ""
         If App.CheckApp(dev, op, checkNote) <> 0 Then
