@@ -483,9 +483,9 @@ Friend Class ClassFile
         mOpt.ProjectName = ""
         mOpt.ImageName = ""
         '-----开始对所有可用分区进行写入动作
+        Dim fwSave As FileStream = Nothing
+        Dim fsbuffer As FileStream = Nothing
         Try
-            Dim fwSave As FileStream
-            Dim fsbuffer As FileStream
             Dim lenToSave As Long
             Dim fbn As String
             Dim addrBuffer As Long
@@ -586,6 +586,8 @@ Friend Class ClassFile
             ReportSuccess(Lang("保存文件成功", "Saved"), Lang("    保存缓冲区到文件成功", "Save BUFFER success"))
             Return True
         Catch ex As Exception
+            If fsbuffer IsNot Nothing Then fsbuffer.Close()
+            If fwSave IsNot Nothing Then fwSave.Close()
             ReportAlarm("System Error: " & ex.ToString)
             Return False
         End Try
@@ -597,6 +599,8 @@ Friend Class ClassFile
     Friend Function SaveFileNormal(ByVal note As String) As Boolean
         Dim prog As Integer, progOld As Integer = Nothing
         Dim areaSize As Long
+        Dim fwSave As FileStream = Nothing
+        Dim fsbuffer As FileStream = Nothing
         Try
             '----------------------------
             ReportStart(Lang("保存文件", "Saving"), Lang("正在保存缓冲区为数据文件……", "Saving BUFFER to data file..."))
@@ -615,8 +619,6 @@ Friend Class ClassFile
             Dim blockArr(blockSize - 1) As Byte
             Dim txtfn As String = ""
             '-----开始对所有可用分区进行写入动作
-            Dim fwSave As FileStream
-            Dim fsbuffer As FileStream
             Dim lenBuffer As Long
             Dim addrBuffer As Long
 
@@ -718,6 +720,8 @@ Friend Class ClassFile
             ReportSuccess(Lang("保存文件成功", "Saved"), Lang("    保存缓冲区到文件成功", "Save BUFFER success"))
             Return True
         Catch ex As Exception
+            If fsbuffer IsNot Nothing Then fsbuffer.Close()
+            If fwSave IsNot Nothing Then fwSave.Close()
             ReportAlarm("System Error: " & ex.ToString)
             Return False
         End Try
@@ -909,6 +913,8 @@ Friend Class ClassFile
                 Dim blockArr(blockSize - 1) As Byte
                 fillSum64 = 0
                 sum64 = 0
+                blockCount = 0
+                ReDim parstr(0)
                 For addr = 0 To bufferLen - 1 Step blockSize
                     buffer.Seek(addr, 0)
                     If addr + blockSize > bufferLen Then blockSize = bufferLen - addr '算最后一个块文件长度
@@ -1083,6 +1089,7 @@ Friend Class ClassFile
         Dim result As Boolean
         Dim startTime As Single = My.Computer.Clock.TickCount
         ReportStart(Lang("清空缓冲区", "Clear buffer"), Lang("正在清空缓冲区为全FFh……", "Clear buffer.") & "   (V3.5.07.30.a)")
+        mCancel = False
         '---------------
         Dim fwbuf As System.IO.FileStream
         Dim bufferfn As String
@@ -1172,14 +1179,14 @@ Friend Class ClassFile
         fpSave = mOpt.FileName(0)
         ReportAlarm(Lang("从目录导入: ", "Load from: ") & System.IO.Path.GetDirectoryName(fpSave))
 
+        Dim fbr As FileStream = Nothing                         'FILE READER
+        Dim fbw As FileStream = Nothing                         'BUFFER WRITER
         Try
             Dim startTime2 As Single = My.Computer.Clock.TickCount
             '-----
             mOpt.ProjectName = ""
             mOpt.ImageName = ""
             ReDim mOpt.ChecksumValue(4)
-            Dim fbr As FileStream                               'FILE READER
-            Dim fbw As FileStream                               'BUFFER WRITER
             Dim readlen As Long                                 'READ LEN
             Dim sizeSave As Long
             Dim blockSize As Integer
@@ -1405,6 +1412,8 @@ Friend Class ClassFile
             Return True
 
         Catch ex As Exception
+            If fbr IsNot Nothing Then fbr.Close()
+            If fbw IsNot Nothing Then fbw.Close()
             ReportCaution("System Error: " & ex.ToString)
             ReportError(Lang("打开错误", "Open Error"), Lang("打开文件到缓冲区时发生错误", "Open file to BUFFER error") & "[EPF405]!")
             Return False
@@ -1626,7 +1635,7 @@ Friend Class ClassFile
                         End If
                         BaseAddress = BaseAddress * 16
                         '记录最大长地址
-                        If BaseAddress > highAddr Then highAddr = BaseAddress
+                        If BaseAddress > highAddr Then highAddr = BaseAddress : fpLast = 0 : fpLastLen = 0
                     Case 4
                         '04 - Extended linear address record
                         '                   This latest segment address will record  in BaseAddress
@@ -1648,7 +1657,7 @@ Friend Class ClassFile
                             fpFirstDataIndex = BaseAddress
                         End If
                         '记录最大长地址
-                        If BaseAddress > highAddr Then highAddr = BaseAddress
+                        If BaseAddress > highAddr Then highAddr = BaseAddress : fpLast = 0 : fpLastLen = 0
                     ' Every type other than 02, 03, 04 and 05 is written as data at base plus
                     ' offset.
                     Case Else
@@ -1662,10 +1671,11 @@ Friend Class ClassFile
                         validReadSize = HighOffsetAddress + BaseAddress
                         hexw.Seek(validReadSize, SeekOrigin.Begin)
                         hexw.Write(DataArr, 0, DataLen)
-                        ' fpLast and fpLastLen follow the last data record written under the
-                        ' highest base seen so far. Records under lower bases do not move them.
-                        ' With no 02 or 04 records, highAddr stays 0 and every record qualifies.
-                        If highAddr = BaseAddress Then
+                        ' fpLast and fpLastLen follow the data record that ends highest under the
+                        ' highest base seen so far, in whatever order the records come. Records
+                        ' under lower bases do not move them. With no 02 or 04 records, highAddr
+                        ' stays 0 and every record is compared.
+                        If highAddr = BaseAddress And HighOffsetAddress + DataLen > fpLast + fpLastLen Then
                             fpLast = HighOffsetAddress
                             fpLastLen = DataLen
                         End If
@@ -1744,6 +1754,9 @@ Friend Class ClassFile
             ReportCaution("System Error: " & ex.ToString)
             ReportError(Lang("打开文件错误", "Open File Error"), Lang("打开文件到缓冲区时发生错误", "Open file to BUFFER error") & "[EHB0FF]!")
             Return False
+        Finally
+            If binw IsNot Nothing Then binw.Close()
+            If hexw IsNot Nothing Then hexw.Close()
         End Try
     End Function
 

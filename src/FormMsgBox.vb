@@ -63,6 +63,7 @@ Friend Class FormMsgBox
 
     Private Sub ButtonCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonCancel.Click
         Me.TopMost = False
+        mOk = False
         mInfo = ""
         Me.Hide()
     End Sub

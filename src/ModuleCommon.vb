@@ -193,7 +193,7 @@ Module ModuleCommon
         Dim mc As Text.RegularExpressions.MatchCollection
         Dim l As New List(Of Byte)()
         Dim b() As Byte
-        mc = Text.RegularExpressions.Regex.Matches(s, "^w\+$")
+        mc = Text.RegularExpressions.Regex.Matches(s, "\w{2}")
         For Each m As Text.RegularExpressions.Match In mc
             l.Add(Byte.Parse(m.Value, System.Globalization.NumberStyles.HexNumber))
         Next m
@@ -282,8 +282,8 @@ Module ModuleCommon
         Dim J As Integer
         Dim X As Integer
         Dim N As Integer = moto.Length - 1
-        Dim P(N - 1) As Integer
-        For X = 0 To N - 1
+        Dim P(N) As Integer
+        For X = 0 To N
             P(X) = X
         Next
         ' The sort is an ascending bubble sort. Because moto is an array reference, the caller's
@@ -294,7 +294,9 @@ Module ModuleCommon
                     I = moto(Y)
                     moto(Y) = moto(Y + 1)
                     moto(Y + 1) = I
-                    P(Y) = Y + 1
+                    I = P(Y)
+                    P(Y) = P(Y + 1)
+                    P(Y + 1) = I
                 End If
             Next
         Next

@@ -13,17 +13,18 @@ Module ModuleOption
         If gLanguage = "Chinese" Then Return chi Else Return eng
     End Function
     ''' <summary>
-    ''' val must hold an entry at the language's index: English 1, ChineseBig5 2, Russian 3. Any
-    ''' other language uses index 0.
+    ''' val holds an entry at the language's index: English 1, ChineseBig5 2, Russian 3. Where val
+    ''' has no entry for ChineseBig5 or Russian, English is used, as Lang does. Any other language
+    ''' uses index 0.
     ''' </summary>
     Friend Function LangM(ByVal val() As String, Optional ByVal language As String = "Chinese") As String
         Select Case language
             Case "English"
                 Return val(1)
             Case "ChineseBig5"
-                Return val(2)
+                If UBound(val) >= 2 Then Return val(2) Else Return val(1)
             Case "Russian"
-                Return val(3)
+                If UBound(val) >= 3 Then Return val(3) Else Return val(1)
             Case Else
                 Return val(0)
         End Select

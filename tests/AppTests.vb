@@ -68,6 +68,7 @@ Public Class AppTests
     <Fact>
     Public Sub OpenBinPadsAShortFileAndCutsALongOne()
         app.BufferEraseValue = 0
+        app.Cancel = True ' left over from an earlier operation
         Give(0, "short.bin", Bytes(100, 1))
         Assert.True(Run("OpenFile"))
         Dim want() As Byte = Bytes(100, 1).Concat(New Byte(&H1000 - 101) {}).ToArray()
@@ -81,12 +82,15 @@ Public Class AppTests
 
     <Fact>
     Public Sub OpenHexConvertsIntoTheBufferTheChecksumReads()
-        Dim hexFile As String = ":0400100001020304E2" & vbLf & ":00000001FF" & vbLf
-        Give(0, "a.hex", Text.Encoding.ASCII.GetBytes(hexFile))
         app.OpenFileType = 6
+        Give(0, "blank.hex", Text.Encoding.ASCII.GetBytes(":0400100001020304E2" & vbLf & vbLf))
+        Assert.False(Run("OpenFile"))
+        Dim hexFile As String = ":020100000506F2" & vbLf & ":0400100001020304E2" & vbLf & ":00000001FF" & vbLf
+        Give(0, "a.hex", Text.Encoding.ASCII.GetBytes(hexFile))
         Assert.True(Run("OpenFile"))
         Dim want() As Byte = Enumerable.Repeat(CByte(&HFF), &H1000).ToArray()
         Array.Copy(New Byte() {1, 2, 3, 4}, 0, want, &H10, 4)
+        Array.Copy(New Byte() {5, 6}, 0, want, &H100, 2)
         Assert.Equal(want, Buf(0))
         Assert.Equal("USER : " & Sum(want), opt.ChecksumValue(0))
     End Sub
@@ -157,10 +161,15 @@ Public Class AppTests
 
     <Fact>
     Public Sub CalcChecksumIn32And64Bits()
+        dev.SizeNor = {&H1000L, &H800L}
         Give(0, "in.bin", Bytes(&H1000))
         Assert.True(Run("OpenFile"))
+        opt.SelectArea(1) = True
         Assert.True(Run("CalcChecksum"))
         Assert.Equal("USER : 0007F800", opt.ChecksumValue(0))
+        ' The blocks of CE1's .par are its own, and cover it.
+        Dim blocks = File.ReadAllLines(Path.Combine(dir, "Buf", "buffer1.par")).Skip(1)
+        Assert.Equal(&H800L, blocks.Sum(Function(l) CLng("&H" & l.Split(","c)(3))))
         opt.ChecksumAlgo = "Checksum64"
         Assert.True(Run("CalcChecksum"))
         Assert.Equal("USER : 00000000 0007F800", opt.ChecksumValue(0))
@@ -206,6 +215,9 @@ Public Class AppTests
         Assert.Equal(gcAppName & " (V3.5.07.30.a)" & vbCrLf & "Revision History: " & vbCrLf, about(0))
         Assert.Equal("", about(1))
         Assert.Contains("Software copyright and liability statement", about(2))
+        opt.Language = "Russian"
+        app.Opt = opt
+        Assert.Equal(about(0), app.GetAppAbout()(0))
         Directory.CreateDirectory(Path.Combine(dir, "App"))
         File.WriteAllText(Path.Combine(dir, "App", gcAppName & ".rev.eng"), "[AppInfo]" & vbLf & "1" & vbLf & "2" & vbLf & "3" & vbLf & "4" & vbLf & "V1 first" & vbLf & "V2 second")
         Assert.Equal("V1 first" & vbCrLf & "V2 second" & vbCrLf, app.GetAppAbout()(1))

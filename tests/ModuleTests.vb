@@ -23,10 +23,12 @@ Public Class ModuleTests
             Windows.Forms.Application.DoEvents()
             Assert.Equal("Hello", f.LabelInfo.Text)
             Assert.False(f.ButtonCancel.Enabled)
-            f.ButtonOk.PerformClick()
-            Assert.True(f.Ok)
         End Using
         Using f As New FormMsgBox With {.Info = "Again"}
+            f.Show()
+            Windows.Forms.Application.DoEvents()
+            f.ButtonOk.PerformClick()
+            Assert.True(f.Ok)
             f.Show()
             Windows.Forms.Application.DoEvents()
             f.ButtonCancel.PerformClick()
@@ -196,6 +198,7 @@ Public Class ModuleTests
         Assert.Equal(New Byte() {&HA, &H1B}, StringToBytes("0A1B"))
         Assert.Empty(StringToBytes(""))
         Assert.Equal(New Byte() {&H40, &H40}, ArrByteFromStrHex("4040"))
+        Assert.Equal(New Byte() {&H1A, &H2B}, StrToHex("1A2B"))
     End Sub
 
     <Fact>
@@ -239,6 +242,9 @@ Public Class ModuleTests
         Assert.Equal(New Byte() {&HF0, &HFF}, ArrByteToXor({&HF, 0}))
         Assert.Equal(New Byte() {7, 7}, ArrByteToInit(Nothing, 2, 7))
         Assert.Empty(ArrByteToInit(Nothing, 0, 7))
+        Dim moto() As Integer = {30, 10, 20}
+        Assert.Equal({1, 2, 0}, ArraySortL2U(moto))
+        Assert.Equal({10, 20, 30}, moto)
     End Sub
 
     <Fact>

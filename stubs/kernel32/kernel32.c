@@ -131,8 +131,8 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
     return ok;
 }
 
-long long GetDiskFreeSpaceExA(const char *dir, long long *free_to_caller, long long *total,
-                              long long *total_free)
+int GetDiskFreeSpaceExA(const char *dir, long long *free_to_caller, long long *total,
+                        long long *total_free)
 {
     struct statvfs st;
     char *path = unix_path(dir);
