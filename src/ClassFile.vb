@@ -1565,16 +1565,15 @@ Friend Class ClassFile
         Dim curDirectory As String = ""
         curDirectory = IO.Path.GetDirectoryName(fp_hex)
         ReportAlarm(Lang("文件名称: ", "File name: ") & IO.Path.GetFileName(fp_hex) & "", ModuleDLL.gColor.RedBg)
-        ' As the names stand, binw reads the HEX source and hexw writes the binary buffer. The
-        ' buffer is opened without truncation, so every byte not covered by a data record or by
-        ' the padding below keeps its earlier content. OpenFile fills the buffer with FFh before
-        ' this runs.
-        Dim binw As System.IO.FileStream = New System.IO.FileStream(fp_hex, System.IO.FileMode.Open, System.IO.FileAccess.Read, FileShare.Read)
-        Dim hexw As System.IO.FileStream = New System.IO.FileStream(fp_bin, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+        ' hexFile reads the HEX source and binw writes the binary buffer. The buffer is opened
+        ' without truncation, so every byte not covered by a data record or by the padding below
+        ' keeps its earlier content. OpenFile fills the buffer with FFh before this runs.
+        Dim hexFile As System.IO.FileStream = New System.IO.FileStream(fp_hex, System.IO.FileMode.Open, System.IO.FileAccess.Read, FileShare.Read)
+        Dim binw As System.IO.FileStream = New System.IO.FileStream(fp_bin, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
         Try
             Dim BaseAddress As Long = 0
             LineNext = "1"                            '设置第一次循环自动下一条
-            Dim hexr As System.IO.StreamReader = New System.IO.StreamReader(binw)
+            Dim hexr As System.IO.StreamReader = New System.IO.StreamReader(hexFile)
             '定位当前文件索引号,从头开始
             hexr.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
             Dim fpFirstDataIndex As Long = -1       '文件第一个数据点
@@ -1589,8 +1588,8 @@ Friend Class ClassFile
                 If mCancel = True Then
                     hexr.Close()
                     hexr = Nothing
-                    binw.Close()
-                    binw = Nothing
+                    hexFile.Close()
+                    hexFile = Nothing
                     ReportCancel()
                     Return False
                 End If
@@ -1669,8 +1668,8 @@ Friend Class ClassFile
                         Next
                         '-----------
                         validReadSize = HighOffsetAddress + BaseAddress
-                        hexw.Seek(validReadSize, SeekOrigin.Begin)
-                        hexw.Write(DataArr, 0, DataLen)
+                        binw.Seek(validReadSize, SeekOrigin.Begin)
+                        binw.Write(DataArr, 0, DataLen)
                         ' fpLast and fpLastLen follow the data record that ends highest under the
                         ' highest base seen so far, in whatever order the records come. Records
                         ' under lower bases do not move them. With no 02 or 04 records, highAddr
@@ -1683,8 +1682,8 @@ Friend Class ClassFile
             End While
             hexr.Close()
             hexr = Nothing
-            binw.Close()
-            binw = Nothing
+            hexFile.Close()
+            hexFile = Nothing
             '-----
             highAddr = fpLast + highAddr
             If fpFirstDataIndex >= flagReadSize Then
@@ -1714,8 +1713,8 @@ Friend Class ClassFile
                         blockSize = flagReadSize - b0
                     End If
                     totalByteCount += blockSize * 255
-                    hexw.Seek(b0, SeekOrigin.Begin)
-                    hexw.Write(bb, 0, blockSize)
+                    binw.Seek(b0, SeekOrigin.Begin)
+                    binw.Write(bb, 0, blockSize)
                 Next
             ElseIf BinSize > flagReadSize Then
                 highAddr = highAddr + fpLastLen
@@ -1730,12 +1729,12 @@ Friend Class ClassFile
                         blockSize = BinSize - b0
                     End If
                     totalByteCount += blockSize * 255
-                    hexw.Seek(b0, SeekOrigin.Begin)
-                    hexw.Write(bb, 0, blockSize)
+                    binw.Seek(b0, SeekOrigin.Begin)
+                    binw.Write(bb, 0, blockSize)
                 Next
             End If
-            hexw.Close()
-            hexw = Nothing
+            binw.Close()
+            binw = Nothing
             '------------------------------------------------------------
             Dim Sum32 As String = Hex(totalByteCount)
             For Index = 0 To (7 - Sum32.Length)
@@ -1755,8 +1754,8 @@ Friend Class ClassFile
             ReportError(Lang("打开文件错误", "Open File Error"), Lang("打开文件到缓冲区时发生错误", "Open file to BUFFER error") & "[EHB0FF]!")
             Return False
         Finally
+            If hexFile IsNot Nothing Then hexFile.Close()
             If binw IsNot Nothing Then binw.Close()
-            If hexw IsNot Nothing Then hexw.Close()
         End Try
     End Function
 
