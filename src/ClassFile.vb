@@ -974,7 +974,7 @@ Friend Class ClassFile
             Dim prog As Integer
             Dim addr As Long
             Dim lenBlock As Integer
-            Dim sumEach As Long, sumFF As Long, sumEnabl As Long, lenFF As Long, lenDisbl As Long
+            Dim sumEach As Long, sumArea As Long, lenEnabl As Long, lenFF As Long, lenDisbl As Long
             Dim blockArr() As Byte
             Dim j As Integer, blockIndex As Integer, area As Integer
             Dim parstr(0) As String
@@ -1015,7 +1015,7 @@ Friend Class ClassFile
                     Return False
                 End If
                 '-----Vaild check  Invaild blocks Blank blocks
-                sumFF = 0 : sumEnabl = 0 : lenFF = 0 : lenDisbl = 0
+                sumArea = 0 : lenEnabl = 0 : lenFF = 0 : lenDisbl = 0
                 blockIndex = 0
                 '-----------
                 ReDim Preserve parstr(blockIndex)
@@ -1030,7 +1030,7 @@ Friend Class ClassFile
                     For j = 0 To lenBlock - 1
                         sumEach = sumEach + blockArr(j)
                     Next
-                    sumFF += sumEach
+                    sumArea += sumEach
                     ' No byte exceeds 255, so a block sum equals lenBlock * 255 only when every
                     ' byte is FFh, and 0 only when every byte is 00h. All three kinds get the same
                     ' .par line.
@@ -1045,7 +1045,7 @@ Friend Class ClassFile
                         If sumEach = 0 Then
                             lenDisbl += lenBlock
                         Else
-                            sumEnabl += lenBlock
+                            lenEnabl += lenBlock
                         End If
                         blockIndex += 1
                         '-----------
@@ -1066,8 +1066,8 @@ Friend Class ClassFile
                     End If
                 Next
                 buffer.Close()
-                mOpt.ChecksumValue(area) = HexCheckSum(area, sumFF)
-                parstr(0) = mDev.Manu & "," & mDev.Device & ",CalcChecksum,0," & Hex(sumFF)
+                mOpt.ChecksumValue(area) = HexCheckSum(area, sumArea)
+                parstr(0) = mDev.Manu & "," & mDev.Device & ",CalcChecksum,0," & Hex(sumArea)
                 System.IO.File.WriteAllLines(mOpt.BufferPath & "\" & "buffer" & area.ToString & ".par", parstr)
                 mRep.Times = (My.Computer.Clock.TickCount - startTime) / 1000
                 ReportSuccess(Lang("计算成功", "Calc Success"), Lang("计算校验码成功 ", "Calculate CheckSum success") & mOpt.ChecksumValue(area))
@@ -1193,26 +1193,25 @@ Friend Class ClassFile
             Dim blockRead As Integer
             Dim writed As Boolean                               '完成写入
             Dim readAddr As Long                                '待读取地址
-            Dim vvv As Long                                     '已有效数据写入长度
+            Dim addrFill As Long                                '已有效数据写入长度
             Dim sumBlock As Long                                '块校验和
-            Dim vU As Long                                      '缓冲区校验和
-            Dim vv As Long
+            Dim sumBuffer As Long                               '缓冲区校验和
             Dim addrFile As Long                                '文件索引
-            Dim www As Long                                     '已写长度
+            Dim lenWritten As Long                              '已写长度
             Dim readArr() As Byte
             Dim readEraseArr() As Byte                          '擦除数据
             Dim iii As Integer
-            Dim ee As Integer = 0
+            Dim area As Integer = 0
             '------------
-            Call CreateNewPar(ee)
-            mOpt.ChecksumValue(ee) = HexCheckSum(ee, 0)
-            Dim bufferPath As String = mOpt.BufferPath & "\" & "buffer" & ee.ToString & ".buf"
+            Call CreateNewPar(area)
+            mOpt.ChecksumValue(area) = HexCheckSum(area, 0)
+            Dim bufferPath As String = mOpt.BufferPath & "\" & "buffer" & area.ToString & ".buf"
             fbw = New FileStream(bufferPath, FileMode.OpenOrCreate, FileAccess.Write)
             fbw.SetLength(0)
             startTime = My.Computer.Clock.TickCount
-            sizeSave = mDev.SizeNor(ee)
+            sizeSave = mDev.SizeNor(area)
             '----计算分段长度
-            blockSize = CalcBlockSizeNor(False, ee)
+            blockSize = CalcBlockSizeNor(False, area)
             If sizeSave < blockSize Then blockSize = sizeSave
             ReDim readArr(blockSize - 1)
             ReDim readEraseArr(blockSize - 1)
@@ -1223,37 +1222,37 @@ Friend Class ClassFile
             Next
             blockRead = blockSize
             '-----
-            fbr = New FileStream(mOpt.FileName(ee), FileMode.Open, FileAccess.Read, FileShare.Read, mMaxBlockSize)
+            fbr = New FileStream(mOpt.FileName(area), FileMode.Open, FileAccess.Read, FileShare.Read, mMaxBlockSize)
             readlen = fbr.Length
             ' A file longer than area 0 is truncated to the area size.
             If readlen > sizeSave Then '文件大于缓冲
-                ReportAlarm(Lang("数据文件: " & mOpt.FileName(ee) & Lang(", 大小: ", ", Size: ") & readlen & " 字节, 大于缓冲区！截取前面载入...",
-                                 "Data file: " & mOpt.FileName(ee) & ", size: " & readlen & " bytes, larger than BUFFER Size! Will load only the data that matches BUFFER size..."))
+                ReportAlarm(Lang("数据文件: " & mOpt.FileName(area) & Lang(", 大小: ", ", Size: ") & readlen & " 字节, 大于缓冲区！截取前面载入...",
+                                 "Data file: " & mOpt.FileName(area) & ", size: " & readlen & " bytes, larger than BUFFER Size! Will load only the data that matches BUFFER size..."))
                 readlen = sizeSave
             ElseIf readlen = sizeSave Then '
-                ReportAlarm(Lang("数据文件: " & mOpt.FileName(ee) & Lang(", 大小: ", ", Size: ") & readlen & Lang(" 字节, 等于缓冲区，载入所有数据...", " Bytes, Equal to BUFFER! Will load all data."),
-                                 "Data file: " & mOpt.FileName(ee) & ", size: " & readlen & " bytes, equivalent to BUFFER. Will loading all data...."))
+                ReportAlarm(Lang("数据文件: " & mOpt.FileName(area) & Lang(", 大小: ", ", Size: ") & readlen & Lang(" 字节, 等于缓冲区，载入所有数据...", " Bytes, Equal to BUFFER! Will load all data."),
+                                 "Data file: " & mOpt.FileName(area) & ", size: " & readlen & " bytes, equivalent to BUFFER. Will loading all data...."))
             Else
-                ReportAlarm(Lang("数据文件: " & mOpt.FileName(ee) & Lang(", 大小: ", ", Size: ") & readlen & " 字节, 小于缓冲区！后面补齐0x" & Hex00(mBufferEraseValue) & "...",
-                                 "Data file: " & mOpt.FileName(ee) & ", size: " & readlen & " bytes, Less than BUFFER！The area behind of BUFFER will be filled with 0x" & Hex00(mBufferEraseValue) & "..."))
+                ReportAlarm(Lang("数据文件: " & mOpt.FileName(area) & Lang(", 大小: ", ", Size: ") & readlen & " 字节, 小于缓冲区！后面补齐0x" & Hex00(mBufferEraseValue) & "...",
+                                 "Data file: " & mOpt.FileName(area) & ", size: " & readlen & " bytes, Less than BUFFER！The area behind of BUFFER will be filled with 0x" & Hex00(mBufferEraseValue) & "..."))
             End If
 
             '------
             fbw.SetLength(0)
             fbw.SetLength(sizeSave)
-            www = 0 : vU = 0 : vv = 0
-            writed = False : vvv = readlen
+            lenWritten = 0 : sumBuffer = 0
+            writed = False : addrFill = readlen
             ReDim parstr(0)
             ii = 0
             For readAddr = 0 To sizeSave - 1 Step blockSize
                 ' Example: a 1 MiB area reads in 131,072-byte blocks. With a 200,000-byte file,
                 ' block 0 is read whole. Block 1 reads 68,928 bytes, pads 62,144 erase bytes, sets
-                ' vvv to 262,144 and ends the loop.
-                If (readAddr + blockSize) > readlen Then 'size>vv 数据填充
+                ' addrFill to 262,144 and ends the loop.
+                If (readAddr + blockSize) > readlen Then 'size>readlen 数据填充
                     blockRead = readlen - readAddr
-                    ' vvv marks where the padding loop starts: the end of the last file block, not
-                    ' the file length.
-                    vvv = readAddr + blockSize
+                    ' addrFill marks where the padding loop starts: the end of the last file block,
+                    ' not the file length.
+                    addrFill = readAddr + blockSize
                     writed = True
                 ElseIf (readAddr + blockSize) = readlen Then
                     writed = True
@@ -1268,15 +1267,15 @@ Friend Class ClassFile
                 End If
                 fbw.Seek(readAddr, 0)
                 fbw.Write(readArr, 0, blockSize)
-                www = www + blockSize '已写入缓冲区数据长度
+                lenWritten = lenWritten + blockSize '已写入缓冲区数据长度
                 '-----计算校验值
                 sumBlock = 0
                 For iii = 0 To blockSize - 1
                     sumBlock = sumBlock + readArr(iii)
                 Next
-                ' vU covers file bytes and padding, so the buffer checksum depends on
+                ' sumBuffer covers file bytes and padding, so the buffer checksum depends on
                 ' mBufferEraseValue.
-                vU = vU + sumBlock '计算缓冲区校验和
+                sumBuffer = sumBuffer + sumBlock '计算缓冲区校验和
                 addrFile = readAddr '记录状态计算
                 ii += 1
                 ReDim Preserve parstr(ii)
@@ -1295,9 +1294,9 @@ Friend Class ClassFile
                 If writed Then Exit For
             Next
             ' Continuing the example, 262,144 to 1,048,575 is filled in six erase blocks. With
-            ' FFh, the padding adds 848,576 * 255 = 216,386,880 to vU.
-            If vvv < sizeSave Then
-                For readAddr = vvv To sizeSave - 1 Step blockSize
+            ' FFh, the padding adds 848,576 * 255 = 216,386,880 to sumBuffer.
+            If addrFill < sizeSave Then
+                For readAddr = addrFill To sizeSave - 1 Step blockSize
                     If (readAddr + blockSize) > sizeSave Then
                         blockSize = sizeSave - readAddr
                         ' The last fill block is shortened to end at the area size. ReDim Preserve
@@ -1311,7 +1310,7 @@ Friend Class ClassFile
                     For iii = 0 To blockSize - 1
                         sumBlock = sumBlock + readEraseArr(iii)
                     Next
-                    vU = vU + sumBlock '计算缓冲区校验和
+                    sumBuffer = sumBuffer + sumBlock '计算缓冲区校验和
                     addrFile = readAddr '记录状态计算
                     ii += 1
                     ReDim Preserve parstr(ii)
@@ -1340,9 +1339,9 @@ Friend Class ClassFile
             Else
                 mOpt.SelectAreaSize(0) = blockLenCe
             End If
-            mOpt.ChecksumValue(ee) = HexCheckSum(ee, vU)
-            parstr(0) = mDev.Manu & "," & mDev.Device & ",OpenFileNor,0," & Hex(vU)
-            System.IO.File.WriteAllLines(mOpt.BufferPath & "\" & "buffer" & ee.ToString & ".par", parstr)
+            mOpt.ChecksumValue(area) = HexCheckSum(area, sumBuffer)
+            parstr(0) = mDev.Manu & "," & mDev.Device & ",OpenFileNor,0," & Hex(sumBuffer)
+            System.IO.File.WriteAllLines(mOpt.BufferPath & "\" & "buffer" & area.ToString & ".par", parstr)
             '=============
             Dim si As String
             Dim sumMd5 As String
@@ -1351,15 +1350,15 @@ Friend Class ClassFile
             If UBound(mDev.SizeNor) > 0 Then
                 si = ""
                 mRep.Times = (My.Computer.Clock.TickCount - startTime) / 1000
-                ReportAlarm(Lang("已导入 " & gAreaName(ee) & si & ", 校验码 " & mOpt.ChecksumValue(ee), "Already imported " & gAreaName(ee) & si & ", Checksum " & mOpt.ChecksumValue(ee)))
-                Dim fpSaveMd5 As String = mOpt.FileName(ee)
+                ReportAlarm(Lang("已导入 " & gAreaName(area) & si & ", 校验码 " & mOpt.ChecksumValue(area), "Already imported " & gAreaName(area) & si & ", Checksum " & mOpt.ChecksumValue(area)))
+                Dim fpSaveMd5 As String = mOpt.FileName(area)
                 sumMd5 = ""
                 If ReportCalcFileMd5(fpSaveMd5, sumMd5) = False Then
                     ReportError(Lang("打开错误", "Open Error"), Lang("打开文件导入数据到缓冲区操作失败！", "Load file error."))
                     Return False
                 End If
             Else
-                ReportAlarm(Lang("缓冲区校验码 ", "BUFFER Checksum ") & mOpt.ChecksumValue(ee))
+                ReportAlarm(Lang("缓冲区校验码 ", "BUFFER Checksum ") & mOpt.ChecksumValue(area))
             End If
             '-----------
             fpSave = mOpt.FileName(0)
@@ -1439,9 +1438,9 @@ Friend Class ClassFile
             '-----
             mOpt.ProjectName = ""
             mOpt.ImageName = ""
-            Dim ee As Integer = 0
+            Dim area As Integer = 0
             Dim sizeSave As Long = 0
-            Dim sizeBuffer As Integer = CInt(mDev.SizeNor(ee))
+            Dim sizeBuffer As Integer = CInt(mDev.SizeNor(area))
             Dim bufferPath As String = mOpt.BufferPath & "\" & "buffer0.buf"
             ' Converts into buffer0.buf on top of the FFh fill that OpenFile wrote.
             ok = OpenHexToBin(mOpt.FileName(0), bufferPath, sizeSave)
@@ -1768,18 +1767,18 @@ Friend Class ClassFile
         ' buffer.
         ReportStart(Lang("打开文件", "Open File"), Lang("正在打开文件导入到缓冲区...", "Opening the data file and importing data into BUFFER..."))
         mCancel = False
-        Dim tt As Integer, ttOld As Integer = Nothing '进度 'Prog Value++++++
+        Dim prog As Integer, progOld As Integer = Nothing '进度 'Prog Value++++++
         Dim startTime2 As Single = My.Computer.Clock.TickCount
         Dim startTime As Single = startTime2
         Dim ok As Boolean = True
         Dim bReader As FileStream, bWriter As FileStream
         Dim bReadLen As Long, sizeFile As Long
         Dim done As Boolean
-        Dim readed As Long, endv As Long
+        Dim readed As Long, addrFill As Long
         Dim blockSize As Integer, lenFile As Integer
-        Dim sumBlock As Long, vU As Long, lenValid As Long, vv As Long, v00 As Long
+        Dim sumBlock As Long, sumBuffer As Long, lenValid As Long, lenFF As Long, lenDisbl As Long
         Dim blockFF As Integer, blockEmpt As Integer, blockDisable As Integer
-        Dim i As Integer, eee As Integer, area As Integer
+        Dim i As Integer, blockIndex As Integer, area As Integer
         Dim bufferPath As String
         Dim parstr(0) As String
         mOpt.ChecksumTotal = ""
@@ -1823,19 +1822,19 @@ Friend Class ClassFile
             bWriter.Flush()
             '-----
             done = False
-            endv = bReadLen
-            vU = 0
+            addrFill = bReadLen
+            sumBuffer = 0
             lenValid = 0
-            vv = 0
-            v00 = 0
-            eee = 0
+            lenFF = 0
+            lenDisbl = 0
+            blockIndex = 0
             ' Cuts parstr back to the header entry, so each area's .par lists only its own blocks.
-            ReDim Preserve parstr(eee)
+            ReDim Preserve parstr(blockIndex)
             For readed = 0 To sizeFile - 1 Step blockSize '文件索引
                 '--- 读取文件字符
                 If readed + blockSize > bReadLen Then '最后一个Block不够一块时候
                     lenFile = bReadLen - readed
-                    endv = readed + blockSize
+                    addrFill = readed + blockSize
                     done = True
                 ElseIf readed + blockSize = bReadLen Then
                     done = True
@@ -1856,28 +1855,28 @@ Friend Class ClassFile
                 For i = 0 To blockSize - 1
                     sumBlock = sumBlock + BufferArr(i)
                 Next
-                vU = vU + sumBlock '计算缓冲区有效校验和 ..变量
+                sumBuffer = sumBuffer + sumBlock '计算缓冲区有效校验和 ..变量
                 '-----提取出有效数据长度
                 If sumBlock = (blockSize * 255) Then 'FF
-                    vv = vv + blockSize
-                    eee = eee + 1
-                    ReDim Preserve parstr(eee)
-                    parstr(eee) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
+                    lenFF = lenFF + blockSize
+                    blockIndex = blockIndex + 1
+                    ReDim Preserve parstr(blockIndex)
+                    parstr(blockIndex) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
                 Else
                     If sumBlock = 0 Then
-                        v00 = v00 + blockSize
+                        lenDisbl = lenDisbl + blockSize
                     Else
                         lenValid = lenValid + blockSize
                     End If
-                    eee = eee + 1
-                    ReDim Preserve parstr(eee)
-                    parstr(eee) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
+                    blockIndex = blockIndex + 1
+                    ReDim Preserve parstr(blockIndex)
+                    parstr(blockIndex) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
                 End If
                 '-----Prog Value++++++
-                tt = CInt(readed * 100 / sizeFile)
-                If tt <> ttOld Then '进度 'Prog Value++++++
-                    ttOld = tt '进度 'Prog Value++++++
-                    mRep.Prog = tt '进度 'Prog Value++++++
+                prog = CInt(readed * 100 / sizeFile)
+                If prog <> progOld Then '进度 'Prog Value++++++
+                    progOld = prog '进度 'Prog Value++++++
+                    mRep.Prog = prog '进度 'Prog Value++++++
                     Report() '进度 'Prog Value++++++
                 End If
                 If done Then Exit For
@@ -1890,8 +1889,8 @@ Friend Class ClassFile
                 End If
             Next
 
-            If endv < sizeFile Then
-                For readed = endv To sizeFile - 1 Step blockSize
+            If addrFill < sizeFile Then
+                For readed = addrFill To sizeFile - 1 Step blockSize
                     If readed + blockSize > sizeFile Then
                         blockSize = sizeFile - readed
                         ReDim Preserve BufferEraseArr(blockSize - 1)
@@ -1903,28 +1902,28 @@ Friend Class ClassFile
                     For i = 0 To blockSize - 1
                         sumBlock = sumBlock + BufferEraseArr(i)
                     Next
-                    vU = vU + sumBlock '计算缓冲区有效校验和 ..变量
+                    sumBuffer = sumBuffer + sumBlock '计算缓冲区有效校验和 ..变量
                     '-----提取出有效数据长度
                     If sumBlock = (blockSize * 255) Then
-                        vv = vv + blockSize
-                        eee = eee + 1
-                        ReDim Preserve parstr(eee)
-                        parstr(eee) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
+                        lenFF = lenFF + blockSize
+                        blockIndex = blockIndex + 1
+                        ReDim Preserve parstr(blockIndex)
+                        parstr(blockIndex) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
                     Else
                         If sumBlock = 0 Then
-                            v00 = v00 + blockSize
+                            lenDisbl = lenDisbl + blockSize
                         Else
                             lenValid = lenValid + blockSize
                         End If
-                        eee = eee + 1
-                        ReDim Preserve parstr(eee)
-                        parstr(eee) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
+                        blockIndex = blockIndex + 1
+                        ReDim Preserve parstr(blockIndex)
+                        parstr(blockIndex) = Hex(readed) & "," & Hex(readed \ blockSize) & "," & Hex(readed) & "," & Hex(blockSize) & "," & Hex(sumBlock)
                     End If
                     '-----Prog Value++++++
-                    tt = CInt(readed * 100 / sizeFile)
-                    If tt <> ttOld Then '进度 'Prog Value++++++
-                        ttOld = tt '进度 'Prog Value++++++
-                        mRep.Prog = tt '进度 'Prog Value++++++
+                    prog = CInt(readed * 100 / sizeFile)
+                    If prog <> progOld Then '进度 'Prog Value++++++
+                        progOld = prog '进度 'Prog Value++++++
+                        mRep.Prog = prog '进度 'Prog Value++++++
                         Report() '进度 'Prog Value++++++
                     End If
                     If mCancel = True Then
@@ -1942,9 +1941,9 @@ Friend Class ClassFile
             bWriter.Close()
             '=========
             mOpt.SelectAreaSize(area) = bReadLen
-            mOpt.ChecksumValue(area) = HexCheckSum(area, vU)
+            mOpt.ChecksumValue(area) = HexCheckSum(area, sumBuffer)
             ss = ""
-            parstr(0) = mDev.Manu & "," & mDev.Device & ",OpenFileNor,0," & Hex(vU)
+            parstr(0) = mDev.Manu & "," & mDev.Device & ",OpenFileNor,0," & Hex(sumBuffer)
             System.IO.File.WriteAllLines(mOpt.BufferPath & "\" & "buffer" & area.ToString & ".par", parstr)
             If blockFF > 0 Then ss &= Lang(", 有效数据共" & blockFF.ToString & "块(容量≈" & Format(lenValid \ 1048576, "0.00") & "MB)", ", Valid data total " & blockFF.ToString & " blocks(size≈" & Format(lenValid \ 1048576, "0.00") & "MB)")
             If blockEmpt > 0 Then ss &= Lang(", 无效数据共" & blockEmpt.ToString & "块(全00h表示坏块!)", ", Invalid data total " & blockEmpt.ToString & " blocks(0x00!)")
@@ -2146,9 +2145,9 @@ Friend Class ClassFile
         fpSave = mOpt.FileName(0)
         ReportAlarm(Lang("从目录导入: ", "Load from: ") & System.IO.Path.GetDirectoryName(fpSave))
         Try
-            Dim ee As Integer = 0
+            Dim area As Integer = 0
             Dim sizeSave As Integer = 0
-            Dim sizeBuffer As Integer = CInt(mDev.SizeNor(ee))
+            Dim sizeBuffer As Integer = CInt(mDev.SizeNor(area))
             Dim bufferPath As String = mOpt.BufferPath & "\" & "buffer0.buf"
             ok = OpenS19ToBin(mOpt.FileName(0), bufferPath, sizeSave)
             If Not ok Then
