@@ -2008,7 +2008,7 @@ Friend Class ClassFile
             Dim providerMD5 As New MD5CryptoServiceProvider()
             ' The whole file is hashed before the cancel flag is checked, so a cancel only takes
             ' effect afterwards.
-            Dim bytes As Byte() = providerMD5.ComputeHash(CType(fp_read, System.IO.Stream))
+            Dim bytes As Byte() = providerMD5.ComputeHash(fp_read)
             fp_read.Close()
             fp_read = Nothing
             If mCancel = True Then

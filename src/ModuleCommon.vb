@@ -9,8 +9,7 @@ Module ModuleCommon
     ''' failed.
     ''' </summary>
     Friend Function WriteINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As Long
-        Dim RESULT As Long = SafeNativeMethods.WritePrivateProfileString(Section, AppName, lpDefault, FileName)
-        Return RESULT
+        Return SafeNativeMethods.WritePrivateProfileString(Section, AppName, lpDefault, FileName)
     End Function
 
     Friend Function GetINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As String
@@ -41,9 +40,7 @@ Module ModuleCommon
     ''' BytesFreeToCalller can be smaller than TotalFreeBytes when disk quotas apply.
     ''' </summary>
     Friend Function GetDiskFreeSpace(ByVal RootPathName As String, ByRef BytesFreeToCalller As Long, ByRef TotalBytes As Long, ByRef TotalFreeBytes As Long) As Long
-        Dim A As Long
-        A = SafeNativeMethods.GetDiskFreeSpaceEx(RootPathName, BytesFreeToCalller, TotalBytes, TotalFreeBytes)
-        GetDiskFreeSpace = A
+        GetDiskFreeSpace = SafeNativeMethods.GetDiskFreeSpaceEx(RootPathName, BytesFreeToCalller, TotalBytes, TotalFreeBytes)
     End Function
 
     ''' <summary>
@@ -192,13 +189,11 @@ Module ModuleCommon
     Friend Function StrToHex(ByVal s As String) As Byte()
         Dim mc As Text.RegularExpressions.MatchCollection
         Dim l As New List(Of Byte)()
-        Dim b() As Byte
         mc = Text.RegularExpressions.Regex.Matches(s, "\w{2}")
         For Each m As Text.RegularExpressions.Match In mc
             l.Add(Byte.Parse(m.Value, System.Globalization.NumberStyles.HexNumber))
         Next m
-        b = l.ToArray()
-        StrToHex = b
+        StrToHex = l.ToArray()
     End Function
 
     ''' <summary>
