@@ -2629,8 +2629,8 @@ Friend Class ClassFile
                 ' mOpt.BufferPath. A failed calculation returns "", which never equals a non-empty
                 ' MES value, so it stops with ECM073.
                 checksum32 = CalcChecksum32_Buffer0(False, "", False)
-                Dim _checksum32 As String = NormalizeChecksum(checksum32)
-                If _checksum32 <> mesChecksum Then
+                Dim calculatedChecksum As String = NormalizeChecksum(checksum32)
+                If calculatedChecksum <> mesChecksum Then
                     Dim mssage As String = "STOP！Verify Checksum Error(ECM073)! " &
                     $"The BUFFER Checksum32 ({checksum32}) does not match the MES value ;Checksum:{mesChecksum}; for the valid data within the image file. " &
                     "Please verify and confirm the valid file before operating again."
